@@ -296,8 +296,8 @@ Public Class CL2Gcode
     End Sub
 
     ''' <summary>
-    ''' Returns the text after the last backslash, or the whole name if there is none.
-    ''' "C:\cnc\part.nc" gives "part.nc".
+    ''' Returns the text after the last directory separator ("\" on Windows, "/" under Mono on
+    ''' Linux), or the whole name if there is none. "C:\cnc\part.nc" gives "part.nc".
     ''' </summary>
     Private Function GetFileNamePart(ByRef aFilename As String)
         Dim FileName As String
@@ -309,7 +309,7 @@ Public Class CL2Gcode
         nameLength = Len(FileName)
 
 
-        filenamepos = InStrRev(FileName, "\")
+        filenamepos = InStrRev(FileName, IO.Path.DirectorySeparatorChar)
         If filenamepos <> 0 Then
             FileName = Microsoft.VisualBasic.Mid(FileName, filenamepos + 1, nameLength - filenamepos)
         End If
@@ -318,7 +318,7 @@ Public Class CL2Gcode
     End Function
 
     ''' <summary>
-    ''' Keeps the trailing backslash so that outPath &amp; outFileName forms a full path.
+    ''' Keeps the trailing directory separator so that outPath &amp; outFileName forms a full path.
     ''' "C:\cnc\part.nc" gives "C:\cnc\".
     ''' </summary>
     Private Function GetPathPart(ByRef aFilename As String)
@@ -328,7 +328,7 @@ Public Class CL2Gcode
         FilePath = aFilename
         pathLength = Len(FilePath)
 
-        Pathpos = InStrRev(FilePath, "\")
+        Pathpos = InStrRev(FilePath, IO.Path.DirectorySeparatorChar)
         If Pathpos <> 0 Then
             FilePath = Microsoft.VisualBasic.Mid(FilePath, 1, Pathpos)
         End If

@@ -312,8 +312,8 @@ Public Class CL2GcodeII
                 ' its MULTAX state is kept and everything else in it is dropped.
                 Temp1 = LineBuffer(0)
                 SpacePosition = InStr(Temp1, " ")
-                Temp2 = Right(Temp1, Len(Temp1) - SpacePosition)
-                Gmessage = UCase(Trim(Left(Temp2, 6)))
+                Temp2 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - SpacePosition)
+                Gmessage = UCase(Trim(Microsoft.VisualBasic.Left(Temp2, 6)))
                 Select Case Gmessage
                     Case "MULTAX"
                         Gmessage = Trim(UCase(Mid(Temp2, 8, 4)))
@@ -350,8 +350,8 @@ Public Class CL2GcodeII
 
         ParseLine = 0
         SpacePosition = InStr(CLLine, " ")
-        Temp2 = Right(CLLine, Len(CLLine) - SpacePosition)
-        Gmessage = UCase(Trim(Left(Temp2, 6)))
+        Temp2 = Microsoft.VisualBasic.Right(CLLine, Len(CLLine) - SpacePosition)
+        Gmessage = UCase(Trim(Microsoft.VisualBasic.Left(Temp2, 6)))
 
         Select Case Gmessage
 
@@ -444,20 +444,20 @@ Public Class CL2GcodeII
                 End If
 
                 SpacePosition = InStr(CLLine, " ")
-                Temp2 = Right(CLLine, Len(CLLine) - SpacePosition)
-                Temp1 = Right(Temp2, Len(Temp2) - 8)
+                Temp2 = Microsoft.VisualBasic.Right(CLLine, Len(CLLine) - SpacePosition)
+                Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 8)
                 CommaPosition = InStr(Temp1, ",")
-                X = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                X = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
-                Y = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                Y = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
 
                 ' With MULTAX on, a comma must follow Z, or Left gets a negative length and
                 ' throws.
                 If MultiAx = True Then
-                    Z = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
+                    Z = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
                 Else
                     Z = Round(Val(Temp1), nDigits)
                 End If
@@ -542,25 +542,25 @@ Public Class CL2GcodeII
             ' The CIRCLE fields are, in order, XC, YC, ZC, I, J, K and R. The end point comes from
             ' the record after it.
             Case "CIRCLE"              'G02, G03 XC , YC, ZC, I , J, K, R, S, E, TA, TB
-                Temp1 = Right(Temp2, Len(Temp2) - 8)
+                Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 8)
                 CommaPosition = InStr(Temp1, ",")
-                XC = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                XC = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
-                YC = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                YC = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
-                ZC = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                ZC = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
-                I = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                I = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
-                J = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                J = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
-                K = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                K = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
                 R = Round(Val(Temp1), nDigits)
 
@@ -579,15 +579,15 @@ Public Class CL2GcodeII
                 CLLine = LineBuffer(0)
                 RLn = RLn + 1
                 SpacePosition = InStr(CLLine, " ")
-                Temp2 = Right(CLLine, Len(CLLine) - SpacePosition)
-                Gmessage = UCase(Trim(Left(Temp2, 6)))
-                Temp1 = Right(Temp2, Len(Temp2) - 8)
+                Temp2 = Microsoft.VisualBasic.Right(CLLine, Len(CLLine) - SpacePosition)
+                Gmessage = UCase(Trim(Microsoft.VisualBasic.Left(Temp2, 6)))
+                Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 8)
                 CommaPosition = InStr(Temp1, ",")
-                X = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                X = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
-                Y = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                Y = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
                 Z = Round(Val(Temp1), nDigits)
 
@@ -614,58 +614,58 @@ Public Class CL2GcodeII
             Case "CALL"               'Multiaxis Mill Cycle G05
                 AdvanceBuffer(2)
                 Temp2 = LineBuffer(0)
-                Temp1 = Right(Temp2, Len(Temp2) - 20)
+                Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 20)
                 CommaPosition = InStr(Temp1, ",")
-                XS = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - (CommaPosition + 9))
+                XS = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - (CommaPosition + 9))
                 CommaPosition = InStr(Temp1, ",")
-                YS = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - (CommaPosition + 9))
+                YS = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - (CommaPosition + 9))
                 CommaPosition = InStr(Temp1, ",")
-                ZS = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                ZS = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
 
                 AdvanceBuffer(1)
                 Temp2 = LineBuffer(0)
-                Temp1 = Right(Temp2, Len(Temp2) - 20)
+                Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 20)
                 CommaPosition = InStr(Temp1, ",")
 
-                XM = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - (CommaPosition + 9))
+                XM = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - (CommaPosition + 9))
                 CommaPosition = InStr(Temp1, ",")
-                YM = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - (CommaPosition + 9))
+                YM = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - (CommaPosition + 9))
                 CommaPosition = InStr(Temp1, ",")
-                ZM = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
-
-                AdvanceBuffer(1)
-                Temp2 = LineBuffer(0)
-                Temp1 = Right(Temp2, Len(Temp2) - 20)
-                CommaPosition = InStr(Temp1, ",")
-
-                XE = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - (CommaPosition + 9))
-                CommaPosition = InStr(Temp1, ",")
-                YE = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - (CommaPosition + 9))
-                CommaPosition = InStr(Temp1, ",")
-                ZE = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                ZM = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
 
                 AdvanceBuffer(1)
                 Temp2 = LineBuffer(0)
-                Temp1 = Right(Temp2, Len(Temp2) - 20)
+                Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 20)
                 CommaPosition = InStr(Temp1, ",")
 
-                XC = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - (CommaPosition + 9))
+                XE = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - (CommaPosition + 9))
                 CommaPosition = InStr(Temp1, ",")
-                YC = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - (CommaPosition + 9))
+                YE = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - (CommaPosition + 9))
+                CommaPosition = InStr(Temp1, ",")
+                ZE = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
+
+                AdvanceBuffer(1)
+                Temp2 = LineBuffer(0)
+                Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 20)
+                CommaPosition = InStr(Temp1, ",")
+
+                XC = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - (CommaPosition + 9))
+                CommaPosition = InStr(Temp1, ",")
+                YC = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - (CommaPosition + 9))
                 CommaPosition = InStr(Temp1, ",")
                 ZC = Round(Val(Temp1), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
 
                 ' R is the distance from centre to start. For example, centre (0,0) and start
                 ' (3,4) give R = 5.
@@ -731,10 +731,10 @@ Public Class CL2GcodeII
 
         'Remove Extra code
         SpacePosition = InStr(CLLine, " ")
-        Temp2 = Right(CLLine, Len(CLLine) - SpacePosition)
+        Temp2 = Microsoft.VisualBasic.Right(CLLine, Len(CLLine) - SpacePosition)
 
 
-        Gmessage = UCase(Trim(Left(Temp2, 6)))
+        Gmessage = UCase(Trim(Microsoft.VisualBasic.Left(Temp2, 6)))
         Select Case Gmessage
             Case "GOTO"
                 'Parse X,Y, Z R F I J 
@@ -746,13 +746,13 @@ Public Class CL2GcodeII
                     G = 1
                 End If
 
-                Temp1 = Right(Temp2, Len(Temp2) - 8)
+                Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 8)
                 CommaPosition = InStr(Temp1, ",")
-                X = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                X = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
-                Y = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                Y = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                 CommaPosition = InStr(Temp1, ",")
                 ' Val stops at the comma, so fields after Z are ignored.
                 Z = Round(Val(Temp1), nDigits)
@@ -774,22 +774,22 @@ Public Class CL2GcodeII
                     End If
 
                     SpacePosition = InStr(LineBuffer(1), " ")
-                    Temp2 = Right(LineBuffer(1), Len(LineBuffer(1)) - SpacePosition)
-                    Temp1 = Right(Temp2, Len(Temp2) - 8)
+                    Temp2 = Microsoft.VisualBasic.Right(LineBuffer(1), Len(LineBuffer(1)) - SpacePosition)
+                    Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 8)
                     CommaPosition = InStr(Temp1, ",")
                     ' The first field after the keyword is skipped. ZD is the second field, F the
                     ' fourth and R the rest. For example, fields a,2.5,c,10,0.1 give ZD "2.5", F
                     ' "10." and R "0.1".
-                    Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                    Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                     If Deep = 0 Then 'No Depth modifier
                         CommaPosition = InStr(Temp1, ",")
-                        ZD = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                        Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                        ZD = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                        Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                         CommaPosition = InStr(Temp1, ",")
-                        Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                        Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                         CommaPosition = InStr(Temp1, ",")
-                        F = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                        Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                        F = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                        Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                         CommaPosition = InStr(Temp1, ",")
                         R = Round(Val(Temp1), nDigits)
                         Cycle = 1
@@ -825,21 +825,21 @@ Public Class CL2GcodeII
                         ' For DEEP, ZD is field 2, Q1 field 4, Q2 field 5, F field 7 and R the
                         ' rest. Only Q2 is written, as the Q word.
                         CommaPosition = InStr(Temp1, ",")
-                        ZD = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                        Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                        ZD = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                        Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                         CommaPosition = InStr(Temp1, ",")
-                        Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                        Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                         CommaPosition = InStr(Temp1, ",")
-                        Q1 = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                        Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                        Q1 = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                        Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                         CommaPosition = InStr(Temp1, ",")
-                        Q2 = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                        Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                        Q2 = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                        Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                         CommaPosition = InStr(Temp1, ",")
-                        Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                        Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                         CommaPosition = InStr(Temp1, ",")
-                        F = Round(Val(Left(Temp1, CommaPosition - 1)), nDigits)
-                        Temp1 = Right(Temp1, Len(Temp1) - CommaPosition)
+                        F = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
+                        Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
                         CommaPosition = InStr(Temp1, ",")
                         R = Round(Val(Temp1), nDigits)
                         Cycle = 1
@@ -1095,14 +1095,14 @@ Public Class CL2GcodeII
     '************************************************************************
     '************************************************************************
     Private Function GetFileNamePart(ByRef aFilename As String)
-        ' Returns the text after the last backslash, so "C:\a\b.cl" gives "b.cl". With no
-        ' backslash the whole name comes back.
+        ' Returns the text after the last directory separator ("\" on Windows, "/" under Mono on
+        ' Linux), so "C:\a\b.cl" gives "b.cl". With no separator the whole name comes back.
         Dim newString As String = aFilename
         Dim TheLength As Integer
         Dim TheStart As Integer
 
         TheLength = Len(newString)
-        TheStart = InStrRev(newString, "\")
+        TheStart = InStrRev(newString, IO.Path.DirectorySeparatorChar)
 
         If TheStart Then
             newString = Mid(newString, (TheStart + 1), (TheLength - TheStart))
@@ -1111,14 +1111,14 @@ Public Class CL2GcodeII
     End Function
 
     Private Function GetPathPart(ByRef aFilename As String)
-        ' Keeps the trailing backslash, so "C:\a\b.cl" gives "C:\a\" and path and file name join
-        ' by plain concatenation. With no backslash the whole name comes back as the path.
+        ' Keeps the trailing directory separator, so "C:\a\b.cl" gives "C:\a\" and path and file
+        ' name join by plain concatenation. With no separator the whole name comes back as the path.
         Dim newString As String = aFilename
         Dim TheLength As Integer
         Dim TheStart As Integer
 
         TheLength = Len(newString)
-        TheStart = InStrRev(newString, "\")
+        TheStart = InStrRev(newString, IO.Path.DirectorySeparatorChar)
 
         If TheStart Then
             newString = Mid(newString, 1, TheStart)

@@ -1,0 +1,3 @@
+Public Class Debug1
+
+End Class
