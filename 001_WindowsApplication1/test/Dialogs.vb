@@ -1,0 +1,42 @@
+''' <summary>
+''' Answers the modal dialogs that a click handler opens, from a timer on the same thread: a file
+''' dialog gets the given name (or is cancelled when there is none) and a message box is closed
+''' after its text is kept.
+''' </summary>
+Public Module Dialogs
+    Public Function Answer(click As Action, Optional fileName As String = Nothing) As List(Of String)
+        Dim messages As New List(Of String)
+        Using timer As New Timer With {.Interval = 50}
+            AddHandler timer.Tick, Sub() CloseDialogs(messages, fileName)
+            timer.Start()
+            click()
+        End Using
+        Return messages
+    End Function
+
+    Private Sub CloseDialogs(messages As List(Of String), fileName As String)
+        For Each f As Form In Application.OpenForms.Cast(Of Form).ToArray()
+            If Not f.Modal Then Continue For
+            Dim message = f.GetType().GetProperty("UIAMessage", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            If message IsNot Nothing Then
+                messages.Add(message.GetValue(f))
+                f.DialogResult = DialogResult.OK
+            ElseIf fileName Is Nothing Then
+                f.DialogResult = DialogResult.Cancel
+            Else
+                FileNameBox(f).Text = fileName
+                CType(f.AcceptButton, Button).PerformClick()
+            End If
+        Next
+    End Sub
+
+    Private Function FileNameBox(parent As Control) As ComboBox
+        For Each c As Control In parent.Controls
+            Dim box = TryCast(c, ComboBox)
+            If box IsNot Nothing AndAlso box.DropDownStyle = ComboBoxStyle.DropDown Then Return box
+            box = FileNameBox(c)
+            If box IsNot Nothing Then Return box
+        Next
+        Return Nothing
+    End Function
+End Module
