@@ -2,16 +2,16 @@
 
 Public Class CL2GcodeTests
     Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName()) & "/"
-    Private form As New CL2Gcode With {.inFileName = "in.cl", .inPath = folder}
+    Private ReadOnly form As New CL2Gcode With {.inFileName = "in.cl", .inPath = folder}
 
     Public Sub New()
         Directory.CreateDirectory(folder)
     End Sub
 
     ''' <summary>Writes the records, numbered, as the CL input and clicks Post Code.</summary>
-    Private Function Post(saveAs As String, ParamArray records() As String) As List(Of String)
+    Private Function Post(ParamArray records() As String) As List(Of String)
         File.WriteAllLines(folder & "in.cl", records.Select(Function(r, n) (n + 1).ToString("0000") & " " & r))
-        Return Answer(Sub() form.bPost_Click(Nothing, EventArgs.Empty), saveAs)
+        Return Answer(Sub() form.bPost_Click(Nothing, EventArgs.Empty), folder & "part1")
     End Function
 
     Private Function Written() As String
@@ -20,23 +20,12 @@ Public Class CL2GcodeTests
 
     <Fact>
     Public Sub StartOpensTheWindowWithQuitDisabled()
-        Dim quitEnabled As Boolean = True
-        Using timer As New Timer With {.Interval = 50}
-            AddHandler timer.Tick, Sub()
-                                       For Each shown In Application.OpenForms.OfType(Of CL2Gcode).ToArray()
-                                           quitEnabled = shown.Controls("bQuit").Enabled
-                                           shown.Close()
-                                       Next
-                                   End Sub
-            timer.Start()
-            GetType(CL2Gcode).Assembly.EntryPoint.Invoke(Nothing, {New String() {}})
-        End Using
-        Assert.False(quitEnabled)
+        Assert.Equal("False", Started(Of CL2Gcode)(Function(shown) shown.Controls("bQuit").Enabled.ToString()))
     End Sub
 
     <Fact>
     Public Sub PostCodeWritesTheChosenFileAndEnablesQuit()
-        Dim messages = Post(folder & "part1", "PARTNO/ TEST", "LOADTL/1", "SPINDL/CLW , 1200", "RAPID",
+        Dim messages = Post("PARTNO/ TEST", "LOADTL/1", "SPINDL/CLW , 1200", "RAPID",
                             "GOTO  / 1.0000, 2.0000, 0.5000", "FEDRAT/IPM , 10.0000", "GOTO  / 1.0000, 2.0000, -0.2500",
                             "GOTO  / 3.0000, 2.0000, -0.2500", "CIRCLE/ 3.0000, 3.0000, -0.2500, 0.0000, 0.0000, 1.0000, 1.0000",
                             "GOTO  / 4.0000, 3.0000, -0.2500", "RAPID", "GOTO  / 4.0000, 3.0000, 1.0000", "END")
@@ -48,7 +37,7 @@ Public Class CL2GcodeTests
 
     <Fact>
     Public Sub ToolAndSpindleChangesWriteTheirWordsAndMakeFeedRepeat()
-        Post(folder & "part1", "LOADTL/1", "SPINDL/CCLW, 500", "FEDRAT/IPM , 10.0000", "GOTO  / 1.0000, 0.0000, 0.0000",
+        Post("LOADTL/1", "SPINDL/CCLW, 500", "FEDRAT/IPM , 10.0000", "GOTO  / 1.0000, 0.0000, 0.0000",
              "GOTO  / 2.0000, 0.0000, 0.0000", "LOADTL/2", "GOTO  / 3.0000, 0.0000, 0.0000", "SPINDL/CLW , 600",
              "GOTO  / 4.0000, 0.0000, 0.0000", "RAPID", "GOTO  / 4.0000, 0.0000, 1.0000", "END")
         Assert.Equal("M06 T1" & vbLf & "M4 S500" & vbLf & "G1 X1. Y0. Z0. F10." & vbLf & "G1 X2. Y0. Z0." & vbLf &
@@ -58,7 +47,7 @@ Public Class CL2GcodeTests
 
     <Fact>
     Public Sub CircleEndsAtTheNextRecordAndTurnsByK()
-        Post(folder & "part1", "FEDRAT/IPM , 10.0000", "GOTO  / 4.0000, 0.0000, 0.0000",
+        Post("FEDRAT/IPM , 10.0000", "GOTO  / 4.0000, 0.0000, 0.0000",
              "CIRCLE/ 4.0000, 1.0000, 0.0000, 0.0000, 0.0000, -1.0000, 1.0000", "GOTO  / 5.0000, 1.0000, 0.0000",
              "CIRCLE/ 5.0000, 2.0000, 0.0000, 0.0000, 0.0000, 0.5000, 1.5000", "GOTO  / 5.0000, 3.0000, 0.0000",
              "CIRCLE/ 5.0000, 4.0000, 0.0000, 0.0000, 0.0000, 1.0000, 1.0000", "GOTO  / 5.0000, 5.0000, 0.0000",

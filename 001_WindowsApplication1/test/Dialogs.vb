@@ -4,6 +4,22 @@
 ''' after its text is kept.
 ''' </summary>
 Public Module Dialogs
+    ''' <summary>Runs the program's entry point, reads its main form once it is shown, and closes it.</summary>
+    Public Function Started(Of T As Form)(read As Func(Of T, String)) As String
+        Dim seen As String = Nothing
+        Using timer As New Timer With {.Interval = 50}
+            AddHandler timer.Tick, Sub()
+                                       For Each shown In Application.OpenForms.OfType(Of T).ToArray()
+                                           seen = read(shown)
+                                           shown.Close()
+                                       Next
+                                   End Sub
+            timer.Start()
+            GetType(T).Assembly.EntryPoint.Invoke(Nothing, {New String() {}})
+        End Using
+        Return seen
+    End Function
+
     Public Function Answer(click As Action, Optional fileName As String = Nothing) As List(Of String)
         Dim messages As New List(Of String)
         Using timer As New Timer With {.Interval = 50}

@@ -21,6 +21,8 @@ Public Class CL2GcodeIITests
         "CALL  / ARC", "PPRINT/ POINTS", Point("START", 5.5, 6), Point("MIDDLE", 6.5607, 6.4393), Point("END", 7, 7.5), Point("CENTRE", 5.5, 7.5),
         "END"}
 
+    Private messages As List(Of String)
+
     Public Sub New()
         Directory.CreateDirectory(folder)
     End Sub
@@ -32,7 +34,7 @@ Public Class CL2GcodeIITests
     ''' <summary>Writes the records, numbered, as the CL input, clicks Post Code and returns what it wrote.</summary>
     Private Function Post(ParamArray records() As String) As String
         File.WriteAllLines(folder & "in.cl", records.Select(Function(r, n) (n + 1).ToString("0000") & " " & r))
-        Answer(Sub() form.bPost_Click(Nothing, EventArgs.Empty), folder & "part2")
+        messages = Answer(Sub() form.bPost_Click(Nothing, EventArgs.Empty), folder & "part2")
         Return String.Join(vbLf, File.ReadAllLines(folder & "part2.nc"))
     End Function
 
@@ -48,18 +50,8 @@ Public Class CL2GcodeIITests
 
     <Fact>
     Public Sub StartShowsTheInputFileAndTheVersion()
-        Dim labels As String = Nothing
-        Using timer As New Timer With {.Interval = 50}
-            AddHandler timer.Tick, Sub()
-                                       For Each shown In Application.OpenForms.OfType(Of CL2GcodeII).ToArray()
-                                           labels = shown.Controls("lFname").Text & "|" & shown.Controls("Label1").Text
-                                           shown.Close()
-                                       Next
-                                   End Sub
-            timer.Start()
-            GetType(CL2GcodeII).Assembly.EntryPoint.Invoke(Nothing, {New String() {}})
-        End Using
-        Assert.Equal("ncvout.cl|" & ChrW(169) & " PELDERIX 2018 Version 1.0.0", labels)
+        Assert.Equal("ncvout.cl|" & ChrW(169) & " PELDERIX 2018 Version 1.0.0",
+                     Started(Of CL2GcodeII)(Function(shown) shown.Controls("lFname").Text & "|" & shown.Controls("Label1").Text))
     End Sub
 
     <Fact>
@@ -74,6 +66,7 @@ Public Class CL2GcodeIITests
             "G1 X1. Y2. Z-0.25 F10." & vbLf & "X3." & vbLf & "G3 X4. Y3. R1." & vbLf & "G0 Z1." & vbLf &
             toolChange & "M06 T2(TOOL CHANGE T2)" & vbLf & "G00 G90 G54 X5. Y5. S800 M3" & vbLf & "G43 H2 Z0.1 M08" & vbLf &
             "G81 G99 X5. Y5. Z-0.5 R0.1 F8." & vbLf & "X6." & vbLf & "G80 G0 Z1." & vbLf & "M09" & vbLf & ending, written)
+        Assert.Equal({folder & "part2.nc Lines read = 23 Lines write = 27"}, messages)
         Assert.True(form.Controls("bQuit").Enabled)
     End Sub
 
