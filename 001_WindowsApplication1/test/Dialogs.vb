@@ -1,7 +1,6 @@
 ''' <summary>
-''' Answers the modal dialogs that a click handler opens, from a timer on the same thread: a file
-''' dialog gets the given name (or is cancelled when there is none) and a message box is closed
-''' after its text is kept.
+''' Drives a program's windows from a timer on the test's own thread, the one that runs their
+''' modal loops.
 ''' </summary>
 Public Module Dialogs
     ''' <summary>Runs the program's entry point, reads its main form once it is shown, and closes it.</summary>
@@ -20,6 +19,11 @@ Public Module Dialogs
         Return seen
     End Function
 
+    ''' <summary>
+    ''' Runs click and answers the modal dialogs it opens: a file dialog gets fileName (or is
+    ''' cancelled when there is none) and a message box is closed after its text is kept (Mono's
+    ''' message box holds it in the internal UIAMessage).
+    ''' </summary>
     Public Function Answer(click As Action, Optional fileName As String = Nothing) As List(Of String)
         Dim messages As New List(Of String)
         Using timer As New Timer With {.Interval = 50}
