@@ -14,7 +14,7 @@ Public Class CL2Gcode
     Public R As String
     Public F As String
     Public oldF As String
-    Public RLn As Integer = 1
+    Public RLn As Integer = 0
     Public WLn As Integer = 1
     Public Currentline As Integer = 1
     Public CurrentString As String = ""
@@ -44,8 +44,8 @@ Public Class CL2Gcode
         Dim l As String
         Dim fws As System.IO.StreamWriter
 
-        ' bPost is never enabled again, so each session posts once. bQuit is enabled only after a
-        ' complete post.
+        ' bPost is enabled again only after an error, so each session posts once. bQuit is enabled
+        ' only after a complete post.
         bPost.Enabled = False
         bPost.Text = "wait"
         Dim Gfilename As New SaveFileDialog
@@ -92,9 +92,10 @@ Public Class CL2Gcode
                     WLn = WLn + 1
                 End If
             Loop
-            ' Drains the lookahead once the file is exhausted. It stops at the first slot equal to
-            ' "", which includes Nothing, so a blank record also ends the drain.
-            Do Until LineBuffer(0) = ""
+            ' Drains the lookahead once the file is exhausted, and with eight records or fewer it
+            ' parses them all here. It stops when the next slot equals "", which includes Nothing,
+            ' so a blank record also ends the drain.
+            Do Until LineBuffer(1) = ""
                 For c As Integer = 0 To 7
                     LineBuffer(c) = LineBuffer(c + 1)
                 Next
@@ -109,7 +110,7 @@ Public Class CL2Gcode
                     WLn = WLn + 1
                 End If
             Loop
-            ' M30 is always appended but is not counted in WLn. Both counters start at 1.
+            ' M30 is always appended and is not counted in the loops; WLn starts at 1 for it.
             fws.WriteLine("M30")
             fileReader.Close()
             fws.Close()
@@ -117,6 +118,11 @@ Public Class CL2Gcode
             bPost.Text = "Done"
             MsgBox(outPath & outFileName & " Lines read = " & RLn & " Lines write = " & WLn)
         Catch ex As Exception
+            ' Closes what was opened, so the files are free, and lets the user post again.
+            If fileReader IsNot Nothing Then fileReader.Close()
+            If fws IsNot Nothing Then fws.Close()
+            bPost.Enabled = True
+            bPost.Text = "Post Code"
             MsgBox("I ran into an error" + vbCrLf + ex.Message)
         End Try
     End Sub
@@ -241,11 +247,10 @@ Public Class CL2Gcode
                 Z = Round(Val(LD), nDigits)
 
                 ParseLine = 1
-                ' Only K sets the arc direction, and it must round to exactly 1 or -1; any other
-                ' value leaves G unchanged. The endpoint overwrites the center X, Y and Z, so only
-                ' R reaches the output.
-                If K = 1 Then G = 3
-                If K = -1 Then G = 2
+                ' Only the sign of K sets the arc direction; K = 0 leaves G unchanged. The endpoint
+                ' overwrites the center X, Y and Z, so only R reaches the output.
+                If Val(K) > 0 Then G = 3
+                If Val(K) < 0 Then G = 2
 
                 Gcode = "G" & G & " X" & X & " Y" & Y & " Z" & Z & " R" & R
 
@@ -261,14 +266,15 @@ Public Class CL2Gcode
 
     End Function
     ''' <summary>
-    ''' Rounds half up by flooring, and the result always contains a decimal point. For example,
-    ''' 1.23456 at 4 digits gives 12345.6 + 0.5, floored to 12346, so "1.2346"; 2 gives "2.".
+    ''' Rounds half up by flooring, and the result always contains a decimal point, a period in
+    ''' every culture. For example, 1.23456 at 4 digits gives 12345.6 + 0.5, floored to 12346, so
+    ''' "1.2346"; 2 gives "2.".
     ''' </summary>
     Public Function Round(ByVal nn As Double, ByVal nDigits As Integer) As String
 
 
         Dim result As String
-        result = CStr(Int(nn * (10 ^ nDigits) + 0.5) / (10 ^ nDigits))
+        result = (Int(nn * (10 ^ nDigits) + 0.5) / (10 ^ nDigits)).ToString(Globalization.CultureInfo.InvariantCulture)
         If InStr(result, ".") = 0 Then result = result & "."
         Round = result
     End Function

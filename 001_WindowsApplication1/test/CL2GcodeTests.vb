@@ -31,7 +31,7 @@ Public Class CL2GcodeTests
                             "GOTO  / 4.0000, 3.0000, -0.2500", "RAPID", "GOTO  / 4.0000, 3.0000, 1.0000", "END")
         Assert.Equal("M06 T1" & vbLf & "M3 S1200" & vbLf & "G0 X1. Y2. Z0.5" & vbLf & "G1 X1. Y2. Z-0.25 F10." & vbLf &
                      "G1 X3. Y2. Z-0.25" & vbLf & "G3 X4. Y3. Z-0.25 R1." & vbLf & "G0 X4. Y3. Z1." & vbLf & "M30", Written())
-        Assert.Equal({folder & "part1.nc Lines read = 15 Lines write = 8"}, messages)
+        Assert.Equal({folder & "part1.nc Lines read = 13 Lines write = 8"}, messages)
         Assert.True(form.Controls("bQuit").Enabled)
     End Sub
 
@@ -52,15 +52,22 @@ Public Class CL2GcodeTests
              "CIRCLE/ 5.0000, 2.0000, 0.0000, 0.0000, 0.0000, 0.5000, 1.5000", "GOTO  / 5.0000, 3.0000, 0.0000",
              "CIRCLE/ 5.0000, 4.0000, 0.0000, 0.0000, 0.0000, 1.0000, 1.0000", "GOTO  / 5.0000, 5.0000, 0.0000",
              "GOTO  / 6.0000, 5.0000, 0.0000", "END")
-        Assert.Equal("G1 X4. Y0. Z0. F10." & vbLf & "G2 X5. Y1. Z0. R1." & vbLf & "G2 X5. Y3. Z0. R1.5" & vbLf &
+        Assert.Equal("G1 X4. Y0. Z0. F10." & vbLf & "G2 X5. Y1. Z0. R1." & vbLf & "G3 X5. Y3. Z0. R1.5" & vbLf &
                      "G3 X5. Y5. Z0. R1." & vbLf & "G1 X6. Y5. Z0." & vbLf & "M30", Written())
     End Sub
 
     <Theory>
-    <InlineData(1.23456, "1.2346")>
-    <InlineData(2, "2.")>
-    Public Sub RoundsHalfUpAndAlwaysWritesAPoint(value As Double, expected As String)
-        Assert.Equal(expected, form.Round(value, 4))
+    <InlineData(1.23456, "1.2346", "en-US")>
+    <InlineData(2, "2.", "en-US")>
+    <InlineData(1.23456, "1.2346", "de-DE")>
+    Public Sub RoundsHalfUpAndAlwaysWritesAPoint(value As Double, expected As String, culture As String)
+        Dim before = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(culture)
+        Try
+            Assert.Equal(expected, form.Round(value, 4))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = before
+        End Try
     End Sub
 
     <Fact>
