@@ -198,7 +198,7 @@ Public Class CL2GcodeII
             Catch ex As Exception
                 MsgBox("Create 8 Line Buffer, something went wrong in Buffer Input " & vbCrLf & ex.Message)
             End Try
-            RLn = RLn + 7
+            RLn = RLn + 8
 
 
             '...Do on a line by line basis
@@ -229,10 +229,11 @@ Public Class CL2GcodeII
 
             '...At the end of the program write all the lines in the buffer
             '   This should be a null in CL9 and Delcam, This was because Verico doen't give you CL lines
-            Do Until LineBuffer(0) = ""
-                ' Draining stops at the first empty record. Nothing compares equal to "", so the
-                ' Nothing read past the end of the file also ends it. Records after a blank line
-                ' among the last eight are not parsed.
+            Do Until LineBuffer(1) = ""
+                ' Draining parses every record left after the next slot, all of them in a file of
+                ' eight lines or fewer, and stops when the next record is empty. Nothing compares
+                ' equal to "", so the Nothing read past the end of the file also ends it. Records
+                ' after a blank line among the last eight are not parsed.
                 For X = 0 To 7
                     LineBuffer(X) = LineBuffer(X + 1)
                 Next X
@@ -278,6 +279,9 @@ Public Class CL2GcodeII
             MsgBox(outPath & outFileName & " Lines read = " & RLn & " Lines write = " & WLn)
 
         Catch ex As Exception
+            ' Closes what was opened, so the files are free and what was written is kept.
+            If fileReader IsNot Nothing Then fileReader.Close()
+            If fileWriter IsNot Nothing Then fileWriter.Close()
             MsgBox("I ran into an error " & vbCrLf & ex.Message)
         End Try
 
@@ -542,7 +546,7 @@ Public Class CL2GcodeII
             ' The CIRCLE fields are, in order, XC, YC, ZC, I, J, K and R. The end point comes from
             ' the record after it.
             Case "CIRCLE"              'G02, G03 XC , YC, ZC, I , J, K, R, S, E, TA, TB
-                Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 8)
+                Temp1 = Microsoft.VisualBasic.Right(Temp2, Len(Temp2) - 7)
                 CommaPosition = InStr(Temp1, ",")
                 XC = Round(Val(Microsoft.VisualBasic.Left(Temp1, CommaPosition - 1)), nDigits)
                 Temp1 = Microsoft.VisualBasic.Right(Temp1, Len(Temp1) - CommaPosition)
@@ -596,12 +600,12 @@ Public Class CL2GcodeII
                 R = GetRDirection(oldX, oldY, X, Y, XC, YC, R)
 
                 ParseLine = 1
-                ' K is a rounded string such as "1." or "-1.", and comparing it with a number
-                ' converts it. Any other K leaves G unchanged.
-                If K = 1 Then
+                ' K is a rounded string such as "1." or "-1.", and its sign sets the direction. A K
+                ' of 0 leaves G unchanged.
+                If Val(K) > 0 Then
                     G = 3 'CW
                 End If
-                If K = -1 Then
+                If Val(K) < 0 Then
                     G = 2 'CCW
                 End If
                 Gcode = MakeGcode()
@@ -1048,10 +1052,10 @@ Public Class CL2GcodeII
     Public Function Round(ByVal nn As Double, ByVal nDigits As Integer) As String
         ' Rounds half up to nDigits places and returns a string that always contains a period.
         ' Examples: 1.23456 with 4 gives "1.2346", and 2 gives "2.". -1.25 with 1 gives "-1.2",
-        ' because Int rounds toward negative infinity. The period test assumes the current culture
-        ' writes decimals with a period.
+        ' because Int rounds toward negative infinity. The decimal point is a period in every
+        ' culture.
         Dim X As String
-        X = CType(Int(nn * 10 ^ nDigits + 0.5) / 10 ^ nDigits, String)
+        X = (Int(nn * 10 ^ nDigits + 0.5) / 10 ^ nDigits).ToString(Globalization.CultureInfo.InvariantCulture)
         If InStr(X, ".") = 0 Then X = X & "."
         Return X
 
@@ -1195,7 +1199,7 @@ Public Class CL2GcodeII
         ' from the chord. For the arc's midpoint this means an arc over half a circle, and R is
         ' then negated.
         If Val(I) > Val(R) Then
-            R = (R * -1)
+            R = Round(Val(R) * -1, nDigits)
         End If
 
         Return Ksign
@@ -1236,10 +1240,10 @@ Public Class CL2GcodeII
             Ksign = 1
         End If
 
-        If Ksign = Val(K) Then
-            GetRDirection = (R * -1)
+        If Ksign = Math.Sign(Val(K)) Then
+            GetRDirection = Round(Val(R) * -1, nDigits)
         End If
-        If Not (Ksign = Val(K)) Then
+        If Not (Ksign = Math.Sign(Val(K))) Then
             GetRDirection = R
         End If
 

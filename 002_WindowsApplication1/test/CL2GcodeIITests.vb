@@ -13,12 +13,12 @@ Public Class CL2GcodeIITests
     Private Shared ReadOnly toolChange As String = "M09" & vbLf & "G00 G91 G28 Z0. M19" & vbLf & "M01" & vbLf
 
     ''' <summary>
-    ''' Two CALL arcs: from (4, 4.5) round (4, 6) to (5.5, 6) clockwise through (2.9393, 7.0607), past
-    ''' half a circle, then round (5.5, 7.5) to (7, 7.5) anticlockwise through (6.5607, 6.4393).
+    ''' Two CALL arcs: from (4, 4) round (4, 6) to (6, 6) clockwise through (2.5858, 7.4142), past
+    ''' half a circle, then round (6, 8) to (8, 8) anticlockwise through (7.4142, 6.5858).
     ''' </summary>
-    Private Shared ReadOnly callArcs As String() = {"FEDRAT/IPM , 10.0000", "GOTO  / 4.0000, 4.5000, 0.0000",
-        "CALL  / ARC", "PPRINT/ POINTS", Point("START", 4, 4.5), Point("MIDDLE", 2.9393, 7.0607), Point("END", 5.5, 6), Point("CENTRE", 4, 6),
-        "CALL  / ARC", "PPRINT/ POINTS", Point("START", 5.5, 6), Point("MIDDLE", 6.5607, 6.4393), Point("END", 7, 7.5), Point("CENTRE", 5.5, 7.5),
+    Private Shared ReadOnly callArcs As String() = {"FEDRAT/IPM , 10.0000", "GOTO  / 4.0000, 4.0000, 0.0000",
+        "CALL  / ARC", "PPRINT/ POINTS", Point("START", 4, 4), Point("MIDDLE", 2.5858, 7.4142), Point("END", 6, 6), Point("CENTRE", 4, 6),
+        "CALL  / ARC", "PPRINT/ POINTS", Point("START", 6, 6), Point("MIDDLE", 7.4142, 6.5858), Point("END", 8, 8), Point("CENTRE", 6, 8),
         "END"}
 
     Private messages As List(Of String)
@@ -28,7 +28,7 @@ Public Class CL2GcodeIITests
     End Sub
 
     Private Shared Function Point(label As String, x As Double, y As Double) As String
-        Return String.Format("PNT/{0,-9}X={1,9:0.0000},       Y={2,9:0.0000},       Z=   0.0000,       K=   1.0000", label, x, y)
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "PNT/{0,-9}X={1,9:0.0000},       Y={2,9:0.0000},       Z=   0.0000,       K=   1.0000", label, x, y)
     End Function
 
     ''' <summary>Writes the records, numbered, as the CL input, clicks Post Code and returns what it wrote.</summary>
@@ -66,7 +66,7 @@ Public Class CL2GcodeIITests
             "G1 X1. Y2. Z-0.25 F10." & vbLf & "X3." & vbLf & "G3 X4. Y3. R1." & vbLf & "G0 Z1." & vbLf &
             toolChange & "M06 T2(TOOL CHANGE T2)" & vbLf & "G00 G90 G54 X5. Y5. S800 M3" & vbLf & "G43 H2 Z0.1 M08" & vbLf &
             "G81 G99 X5. Y5. Z-0.5 R0.1 F8." & vbLf & "X6." & vbLf & "G80 G0 Z1." & vbLf & "M09" & vbLf & ending, written)
-        Assert.Equal({folder & "part2.nc Lines read = 23 Lines write = 27"}, messages)
+        Assert.Equal({folder & "part2.nc Lines read = 24 Lines write = 27"}, messages)
         Assert.True(form.Controls("bQuit").Enabled)
     End Sub
 
@@ -84,8 +84,8 @@ Public Class CL2GcodeIITests
     Public Sub DebugOnWritesEachCallArcIntoTheDebugWindow()
         form.DebugOn = True
         Post(callArcs)
-        Assert.StartsWith("Real Values" & vbCrLf & "X Values S,M,E,C " & vbCrLf & "4." & vbCrLf & "2.9393" & vbCrLf & "5.5" & vbCrLf & "4." & vbCrLf, DebugText())
-        Assert.Contains(vbCrLf & "G2 X5.5 Y6. R-1.5" & vbCrLf, DebugText())
+        Assert.StartsWith("Real Values" & vbCrLf & "X Values S,M,E,C " & vbCrLf & "4." & vbCrLf & "2.5858" & vbCrLf & "6." & vbCrLf & "4." & vbCrLf, DebugText())
+        Assert.Contains(vbCrLf & "G2 X6. Y6. R-2." & vbCrLf, DebugText())
     End Sub
 
     <Fact>
@@ -125,17 +125,28 @@ Public Class CL2GcodeIITests
 
     <Fact>
     Public Sub CircleRadiusTurnsNegativePastHalfACircle()
-        Assert.Equal(header & "G1 X3. Y4.5 Z0. F10." & vbLf & "G3 X4.5 Y3. R-1.5" & vbLf & "G2 X6. Y4.5 R-1.5" & vbLf & "G0 Z1." & vbLf &
+        Assert.Equal(header & "G1 X0. Y3. Z0. F10." & vbLf & "G3 X-1. Y4. R1." & vbLf & "G2 X0. Y5. R-1." & vbLf & "G0 Z1." & vbLf &
             "M09" & vbLf & ending,
-            Post("FEDRAT/IPM , 10.0000", "GOTO  / 3.0000, 4.5000, 0.0000",
-            "CIRCLE/ 3.0000, 3.0000, 0.0000, 0.0000, 0.0000, 1.0000, 1.5000", "GOTO  / 4.5000, 3.0000, 0.0000",
-            "CIRCLE/ 4.5000, 4.5000, 0.0000, 0.0000, 0.0000, -1.0000, 1.5000", "GOTO  / 6.0000, 4.5000, 0.0000",
-            "RAPID", "GOTO  / 6.0000, 4.5000, 1.0000", "END"))
+            Post("FEDRAT/IPM , 10.0000", "GOTO  / 0.0000, 3.0000, 0.0000",
+            "CIRCLE/-1.0000, 3.0000, 0.0000, 0.0000, 0.0000, 1.0000, 1.0000", "GOTO  / -1.0000, 4.0000, 0.0000",
+            "CIRCLE/ -1.0000, 5.0000, 0.0000, 0.0000, 0.0000, -1.0000, 1.0000", "GOTO  / 0.0000, 5.0000, 0.0000",
+            "RAPID", "GOTO  / 0.0000, 5.0000, 1.0000", "END"))
+    End Sub
+
+    <Fact>
+    Public Sub RoundWritesAPeriodUnderACommaCulture()
+        Dim before = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("1.2346", form.Round(1.23456, 4))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = before
+        End Try
     End Sub
 
     <Fact>
     Public Sub CallArcsTurnByTheirMiddlePoint()
-        Assert.Equal(header & "G1 X4. Y4.5 Z0. F10." & vbLf & "G2 X5.5 Y6. R-1.5" & vbLf & "G3 X7. Y7.5 R1.5" & vbLf & "M09" & vbLf & ending,
+        Assert.Equal(header & "G1 X4. Y4. Z0. F10." & vbLf & "G2 X6. Y6. R-2." & vbLf & "G3 X8. Y8. R2." & vbLf & "M09" & vbLf & ending,
             Post(callArcs))
     End Sub
 End Class
