@@ -123,12 +123,15 @@ namespace WindowsApplication1
 
         public int WriteCode;
 
+        public System.IO.StreamReader fileReader;
+
         private void Button1_Click(object sender, EventArgs e)
         {
             Button1.Enabled = false;
             Button1.Text = "wait";
-            System.IO.StreamReader t;
-            System.IO.StreamWriter X;
+            oldF = null;   // Each run is a new program, so its first feed move writes F again
+            System.IO.StreamReader t = null;
+            System.IO.StreamWriter X = null;
             string fileCL = "ncvout.cl";
             string CLFilePath;
             string fileGcode = "Gcode.txt";
@@ -140,8 +143,8 @@ namespace WindowsApplication1
             try
             {
                 
-                t = My.MyProject.Computer.FileSystem.OpenTextFileReader(CLFilePath + fileCL);
-                X = My.MyProject.Computer.FileSystem.OpenTextFileWriter(GCFilePath + fileGcode, true);
+                t = fileReader = My.MyProject.Computer.FileSystem.OpenTextFileReader(CLFilePath + fileCL);
+                X = My.MyProject.Computer.FileSystem.OpenTextFileWriter(GCFilePath + fileGcode, false);
 
            
 
@@ -169,6 +172,11 @@ namespace WindowsApplication1
             catch (Exception ex)
             {
                 {
+                    // Close what was opened so the files are free and what was written is kept
+                    t?.Close();
+                    X?.Close();
+                    Button1.Enabled = true;
+                    Button1.Text = "Button1";
                     Interaction.MsgBox("I ran into an error" + "\r\n" + ex.Message, MsgBoxStyle.OkOnly);
                 }
             }
@@ -182,7 +190,7 @@ namespace WindowsApplication1
             string dTemp;
 
             // Remove the part numbers, line numbers and block numbers
-                var t = Strings.Right(CLLine, Strings.Len(CLLine) - 5);
+                var t = Strings.Mid(CLLine, 6);
 
                 commandWord = Strings.UCase(Strings.Trim(Strings.Left(t, 6)));  // Get the possible command words
 
@@ -280,7 +288,7 @@ namespace WindowsApplication1
                         {
                             // Get the coordinates
                             // CIRCLE/0.8000, 0.3000, 1.1498,-1.0000,0.3000,0.0000, 0.3500
-                            dTemp = Strings.Right(t, Strings.Len(t) - 8); // should be the coordinates
+                            dTemp = Strings.Right(t, Strings.Len(t) - 7); // should be the coordinates
 
                             // Parse the X position of the center
                             Pos = Strings.InStr(dTemp, ",", Microsoft.VisualBasic.CompareMethod.Binary);
@@ -316,15 +324,21 @@ namespace WindowsApplication1
                             Pos = Strings.InStr(dTemp, ",", Microsoft.VisualBasic.CompareMethod.Binary);
                             R = Round(Conversion.Val(dTemp), nDigits);
 
+                            // The next record is the end point of the arc: parse it as a GOTO for X, Y and Z,
+                            // keeping the feed this arc has to write
+                            dTemp = oldF;
+                            this.ParseLine(fileReader.ReadLine(), nDigits);
+                            oldF = dTemp;
+
                             ParseLine = 1;   // Set the signal to write the CAD software line
 
-                            if (Conversions.ToDouble(K) == 1)
+                            if (Conversion.Val(K) > 0)
                             {
                                 G = 3;
 
                             }
 
-                            if (Conversions.ToDouble(K) == -1)
+                            if (Conversion.Val(K) < 0)
                             {
                                 G = 2;
 
@@ -363,7 +377,7 @@ namespace WindowsApplication1
         public string Round(double nn, int nDigits)
         {
             // Round the closest value
-            string R = Conversions.ToString(Conversion.Int(nn * Math.Pow(10, nDigits) + 0.5d) / Math.Pow(10, nDigits));
+            string R = (Conversion.Int(nn * Math.Pow(10, nDigits) + 0.5d) / Math.Pow(10, nDigits)).ToString(System.Globalization.CultureInfo.InvariantCulture);
 
             if ((Conversion.Val(R) >= 0) | (Conversion.Val(R) <= -1))
             {

@@ -78,21 +78,18 @@ namespace WindowsApplication1.Tests
         }
 
         [Fact]
-        public void Button1AppendsTheGcodeAndReadsReady()
+        public void Button1WritesTheGcodeAndReadsReady()
         {
             string[] job = { "PARTNO/ TEST", "LOADTL/1", "SPINDL/CLW , 1200", "RAPID", "GOTO  / 1.0000, 2.0000, 0.5000",
                 "FEDRAT/IPM , 10.0000", "GOTO  / 3.0000, 2.0000, -0.2500",
-                "CIRCLE/ 3.0000, 3.0000, -0.2500, 0.0000, 0.0000, 1.0000, 1.0000", "GOTO  / 4.0000, 3.0000, -0.2500" };
-            string[] written = { "M06 T1", "M3 S1200", "G0 X1. Y2. Z0.5", "G1 X3. Y2. Z-0.25 F10.", "G3 X3. Y3. Z-0.25 R1.",
-                "G1 X4. Y3. Z-0.25", "M30" };
+                "CIRCLE/3.0000, 3.0000, -0.2500, 0.0000, 0.0000, 1.0000, 1.0000", "GOTO  / 4.0000, 3.0000, -0.2500" };
+            string[] written = { "M06 T1", "M3 S1200", "G0 X1. Y2. Z0.5", "G1 X3. Y2. Z-0.25 F10.", "G3 X4. Y3. Z-0.25 R1.", "M30" };
             Write(job);
             Assert.Empty(Click());
             Assert.Equal(written, File.ReadAllLines(Output));
             Assert.Equal("Ready", Button1.Text);
             Click();
-            var twice = File.ReadAllLines(Output);
-            Assert.Equal(written, twice.Take(7));
-            Assert.Equal(new[] { "M06 T1", "M30" }, new[] { twice[7], twice[13] });
+            Assert.Equal(written, File.ReadAllLines(Output));
         }
 
         [Fact]
@@ -100,19 +97,30 @@ namespace WindowsApplication1.Tests
         {
             Write("LOADTL/3", "SPINDL/CCLW, 500", "FEDRAT/IPM , 10.0000", "GOTO  / 1.0000, 0.0000, 0.0000",
                 "GOTO  / 2.0000, 0.0000, 0.0000", "CIRCLE/ 2.0000, 1.0000, 0.0000, 0.0000, 0.0000, -1.0000, 1.0000",
-                "CIRCLE/ 3.0000, 1.0000, 0.0000, 0.0000, 0.0000, 0.5000, 1.5000", "FEDRAT/IPM , 12.0000",
-                "GOTO  / 3.0000, 2.0000, 0.0000", "RAPID", "GOTO  / 3.0000, 2.0000, 1.0000");
+                "GOTO  / 3.0000, 1.0000, 0.0000", "FEDRAT/IPM , 12.0000",
+                "CIRCLE/ 3.0000, 2.0000, 0.0000, 0.0000, 0.0000, 0.5000, 1.0000", "GOTO  / 3.0000, 3.0000, 0.0000",
+                "RAPID", "GOTO  / 3.0000, 3.0000, 1.0000");
             Click();
-            Assert.Equal(new[] { "M06 T3", "M4 S500", "G1 X1. Y0. Z0. F10.", "G1 X2. Y0. Z0.", "G2 X2. Y1. Z0. R1.",
-                "G2 X3. Y1. Z0. R1.5", "G1 X3. Y2. Z0. F12.", "G0 X3. Y2. Z1.", "M30" }, File.ReadAllLines(Output));
+            Assert.Equal(new[] { "M06 T3", "M4 S500", "G1 X1. Y0. Z0. F10.", "G1 X2. Y0. Z0.", "G2 X3. Y1. Z0. R1.",
+                "G3 X3. Y3. Z0. R1. F12.", "G0 X3. Y3. Z1.", "M30" }, File.ReadAllLines(Output));
         }
 
         [Theory]
-        [InlineData(1.23456, "1.2346")]
-        [InlineData(2, "2.")]
-        public void RoundsHalfUpAndAddsAPointToWholeNumbers(double value, string expected)
+        [InlineData(1.23456, "1.2346", "en-US")]
+        [InlineData(2, "2.", "en-US")]
+        [InlineData(1.23456, "1.2346", "de-DE")]
+        public void RoundsHalfUpAndAddsAPointToWholeNumbers(double value, string expected, string culture)
         {
-            Assert.Equal(expected, form.Round(value, 4));
+            var before = System.Threading.Thread.CurrentThread.CurrentCulture;
+            System.Threading.Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo(culture);
+            try
+            {
+                Assert.Equal(expected, form.Round(value, 4));
+            }
+            finally
+            {
+                System.Threading.Thread.CurrentThread.CurrentCulture = before;
+            }
         }
 
         [Fact]
@@ -120,7 +128,7 @@ namespace WindowsApplication1.Tests
         {
             Assert.StartsWith("I ran into an error\r\n", Click().Single());
             Assert.False(File.Exists(Output));
-            Assert.Equal("wait", Button1.Text);
+            Assert.Equal("Button1", Button1.Text);
         }
     }
 }
