@@ -230,8 +230,8 @@ Public Class CL2GcodeII
             '...At the end of the program write all the lines in the buffer
             '   This should be a null in CL9 and Delcam, This was because Verico doen't give you CL lines
             Do Until LineBuffer(1) = ""
-                ' Draining parses every record left after the next slot, all of them in a file of
-                ' eight lines or fewer, and stops when the next record is empty. Nothing compares
+                ' Draining parses the records still in the buffer, all of them in a file of eight
+                ' lines or fewer, and stops when the next record is empty. Nothing compares
                 ' equal to "", so the Nothing read past the end of the file also ends it. Records
                 ' after a blank line among the last eight are not parsed.
                 For X = 0 To 7
