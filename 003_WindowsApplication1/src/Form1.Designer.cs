@@ -130,8 +130,7 @@ namespace WindowsApplication1
             Button1.Enabled = false;
             Button1.Text = "wait";
             oldF = null;   // Each run is a new program, so its first feed move writes F again
-            System.IO.StreamReader t = null;
-            System.IO.StreamWriter X = null;
+            System.IO.StreamWriter gcodeWriter = null;
             string fileCL = "ncvout.cl";
             string CLFilePath;
             string fileGcode = "Gcode.txt";
@@ -143,56 +142,54 @@ namespace WindowsApplication1
             try
             {
                 
-                t = fileReader = My.MyProject.Computer.FileSystem.OpenTextFileReader(CLFilePath + fileCL);
-                X = My.MyProject.Computer.FileSystem.OpenTextFileWriter(GCFilePath + fileGcode, false);
+                fileReader = My.MyProject.Computer.FileSystem.OpenTextFileReader(CLFilePath + fileCL);
+                gcodeWriter = My.MyProject.Computer.FileSystem.OpenTextFileWriter(GCFilePath + fileGcode, false);
 
            
 
-                while (!t.EndOfStream)  // End the reading when there are no more lines
+                while (!fileReader.EndOfStream)  // End the reading when there are no more lines
                 {
-                    string s = t.ReadLine();
+                    string s = fileReader.ReadLine();
                     
                     // Parse the line
-                    WriteCode = Conversions.ToInteger(ParseLine(s, 4));
+                    WriteCode = ParseLine(s, 4);
 
-                    if (WriteCode == 1) { X.WriteLine(Gcode); }
+                    if (WriteCode == 1) { gcodeWriter.WriteLine(Gcode); }
 
                   
                 }
 
                 // Be sure to add the end of file marker
-                X.WriteLine("M30");
+                gcodeWriter.WriteLine("M30");
 
 
-                t.Close();  // Close the input file
-                X.Close();   // Close the output file
+                fileReader.Close();  // Close the input file
+                gcodeWriter.Close();   // Close the output file
                 Button1.Enabled = true;
                 Button1.Text = "Ready";
             }
             catch (Exception ex)
             {
-                {
-                    // Close what was opened so the files are free and what was written is kept
-                    t?.Close();
-                    X?.Close();
-                    Button1.Enabled = true;
-                    Button1.Text = "Button1";
-                    Interaction.MsgBox("I ran into an error" + "\r\n" + ex.Message, MsgBoxStyle.OkOnly);
-                }
+                // Close what was opened so the files are free and what was written is kept
+                fileReader?.Close();
+                gcodeWriter?.Close();
+                Button1.Enabled = true;
+                Button1.Text = "Button1";
+                Interaction.MsgBox("I ran into an error" + "\r\n" + ex.Message, MsgBoxStyle.OkOnly);
             }
         }
 
-        private object ParseLine(string CLLine, int nDigits)
+        private int ParseLine(string CLLine, int nDigits)
         {
             string commandWord;
             int Pos;
-            object ParseLine;
+            int result;
             string dTemp;
 
             // Remove the part numbers, line numbers and block numbers
-                var t = Strings.Mid(CLLine, 6);
+                var lineData = Strings.Mid(CLLine, 6);
 
-                commandWord = Strings.UCase(Strings.Trim(Strings.Left(t, 6)));  // Get the possible command words
+                commandWord = Strings.UCase(Strings.Trim(Strings.Left(lineData, 6)));  // Get the possible command words
 
                 //  Select case to determine what was found
                 switch (commandWord ?? "")
@@ -200,16 +197,16 @@ namespace WindowsApplication1
                     case "LOADTL":
                         {
                             // Get the tool numbers
-                            T = (int)Math.Round(Conversion.Val(Strings.Mid(t, 8, Strings.Len(t) - 7)));
-                            ParseLine = 1;  // Signal to write the line
-                            Gcode = "M06 T" + Conversions.ToString(T);
+                            T = (int)Math.Round(Conversion.Val(Strings.Mid(lineData, 8, Strings.Len(lineData) - 7)));
+                            result = 1;  // Signal to write the line
+                            Gcode = "M06 T" + T;
                             break;
                         }
 
                     case "SPINDL":
                         {
                             // Get the spindle speed
-                            dTemp = Strings.Trim(Strings.UCase(Strings.Mid(t, 8, 4)));
+                            dTemp = Strings.Trim(Strings.UCase(Strings.Mid(lineData, 8, 4)));
 
                             if (dTemp == "CLW")
                             {
@@ -220,10 +217,10 @@ namespace WindowsApplication1
                                 Direction = 4;    // M4
                             }
 
-                            S = (int)Math.Round(Conversion.Val(Strings.UCase(Strings.Mid(t, 13, Strings.Len(t) - 12))));
+                            S = (int)Math.Round(Conversion.Val(Strings.UCase(Strings.Mid(lineData, 13, Strings.Len(lineData) - 12))));
 
-                            ParseLine = 1;    // Signal to write the CAD software line
-                            Gcode = "M" + Conversions.ToString(Direction) + " S" + Conversions.ToString(S);
+                            result = 1;    // Signal to write the CAD software line
+                            Gcode = "M" + Direction + " S" + S;
                             break;
                         }
 
@@ -231,7 +228,7 @@ namespace WindowsApplication1
                         {
                             G = 0;
 
-                            ParseLine = 0;    // Signal not to write the line
+                            result = 0;    // Signal not to write the line
 
                             break;
                         }
@@ -241,16 +238,16 @@ namespace WindowsApplication1
                             // Get the feed rate
                             G = 1;
 
-                            F = this.Round(Conversion.Val(Strings.UCase(Strings.Mid(t, 13, Strings.Len(t) - 12))), nDigits);
+                            F = this.Round(Conversion.Val(Strings.UCase(Strings.Mid(lineData, 13, Strings.Len(lineData) - 12))), nDigits);
 
-                            ParseLine = 0;   // this is needed for the Gcode
+                            result = 0;   // this is needed for the Gcode
                             break;
                         }
 
                     case "GOTO":
                         {
                             // Get the coordinates
-                            dTemp = Strings.Right(t, Strings.Len(t) - 8); // should be the coordinates
+                            dTemp = Strings.Right(lineData, Strings.Len(lineData) - 8); // should be the coordinates
 
                             // Parse the X position
                             Pos = Strings.InStr(dTemp, ",", Microsoft.VisualBasic.CompareMethod.Binary);
@@ -265,12 +262,12 @@ namespace WindowsApplication1
                             // Parse the Z position
                             Pos = Strings.InStr(dTemp, ",", Microsoft.VisualBasic.CompareMethod.Binary);
                             Z = Round(Conversion.Val(dTemp), nDigits);
-                            ParseLine = 1;   // Signal to write the line
+                            result = 1;   // Signal to write the line
 
                             // This should already be set with a feedrate command
                             if (G != 0) { G = 1; }
                        
-                            Gcode = "G" + Conversions.ToString(G) + " X" + X + " Y" + Y + " Z" + Z;
+                            Gcode = "G" + G + " X" + X + " Y" + Y + " Z" + Z;
 
                             if (G == 1)
                             {
@@ -288,7 +285,7 @@ namespace WindowsApplication1
                         {
                             // Get the coordinates
                             // CIRCLE/0.8000, 0.3000, 1.1498,-1.0000,0.3000,0.0000, 0.3500
-                            dTemp = Strings.Right(t, Strings.Len(t) - 7); // should be the coordinates
+                            dTemp = Strings.Right(lineData, Strings.Len(lineData) - 7); // should be the coordinates
 
                             // Parse the X position of the center
                             Pos = Strings.InStr(dTemp, ",", Microsoft.VisualBasic.CompareMethod.Binary);
@@ -327,10 +324,10 @@ namespace WindowsApplication1
                             // The next record is the end point of the arc: parse it as a GOTO for X, Y and Z,
                             // keeping the feed this arc has to write
                             dTemp = oldF;
-                            this.ParseLine(fileReader.ReadLine(), nDigits);
+                            ParseLine(fileReader.ReadLine(), nDigits);
                             oldF = dTemp;
 
-                            ParseLine = 1;   // Set the signal to write the CAD software line
+                            result = 1;   // Set the signal to write the CAD software line
 
                             if (Conversion.Val(K) > 0)
                             {
@@ -345,7 +342,7 @@ namespace WindowsApplication1
                             }
 
 
-                            Gcode = "G" + Conversions.ToString(G) + " X" + X + " Y" + Y + " Z" + Z + " R" + R;
+                            Gcode = "G" + G + " X" + X + " Y" + Y + " Z" + Z + " R" + R;
 
                             if (oldF != F)
                             {
@@ -359,13 +356,13 @@ namespace WindowsApplication1
 
                     default:
                         {
-                            ParseLine = 0;   // Signal not to write the CAD software line
+                            result = 0;   // Signal not to write the CAD software line
 
                             break;
                         }
                 }
 
-            return ParseLine;
+            return result;
         }
 
         /// <summary>
@@ -377,17 +374,17 @@ namespace WindowsApplication1
         public string Round(double nn, int nDigits)
         {
             // Round the closest value
-            string R = (Conversion.Int(nn * Math.Pow(10, nDigits) + 0.5d) / Math.Pow(10, nDigits)).ToString(System.Globalization.CultureInfo.InvariantCulture);
+            string result = (Conversion.Int(nn * Math.Pow(10, nDigits) + 0.5d) / Math.Pow(10, nDigits)).ToString(System.Globalization.CultureInfo.InvariantCulture);
 
-            if ((Conversion.Val(R) >= 0) | (Conversion.Val(R) <= -1))
+            if ((Conversion.Val(result) >= 0) | (Conversion.Val(result) <= -1))
             {
-                if (Strings.InStr(R, ".", Microsoft.VisualBasic.CompareMethod.Binary) == 0)
+                if (Strings.InStr(result, ".", Microsoft.VisualBasic.CompareMethod.Binary) == 0)
                 {
-                    R = R + ".";       // Give me a decimal for legibility 1. vs 1
+                    result = result + ".";       // Give me a decimal for legibility 1. vs 1
                 }
             }
 
-            return R;
+            return result;
 
         }
     }
