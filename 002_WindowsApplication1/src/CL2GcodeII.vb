@@ -156,9 +156,8 @@ Public Class CL2GcodeII
         Me.bPost.Enabled = False
         Me.Button1.Enabled = False
         Me.bPost.Text = "wait"
-        Dim X As Integer
+        Dim c As Integer
         Dim CLLine As String
-        Dim CurrentString As String
         Try
 
             saveFileDialog1.Filter = "NC File|*.nc|Text File|*.txt|CNC File|*.cnc"
@@ -190,11 +189,11 @@ Public Class CL2GcodeII
                 ' being parsed and LineBuffer(1) to LineBuffer(8) the next eight for look-ahead. A
                 ' file shorter than eight lines leaves Nothing in the later slots and does not
                 ' throw.
-                For X = 1 To 8
+                For c = 1 To 8
                     CLLine = fileReader.ReadLine
-                    LineBuffer(X) = CLLine
-                    BMaxP = X
-                Next X
+                    LineBuffer(c) = CLLine
+                    BMaxP = c
+                Next c
             Catch ex As Exception
                 MsgBox("Create 8 Line Buffer, something went wrong in Buffer Input " & vbCrLf & ex.Message)
             End Try
@@ -204,17 +203,15 @@ Public Class CL2GcodeII
             '...Do on a line by line basis
             Do Until fileReader.EndOfStream
                 CLLine = fileReader.ReadLine
-                For X = 0 To 7
-                    LineBuffer(X) = LineBuffer(X + 1)
-                Next X
+                For c = 0 To 7
+                    LineBuffer(c) = LineBuffer(c + 1)
+                Next c
                 LineBuffer(8) = CLLine
                 ' The 4 passed here, not the nDigits field, sets the number of decimals for every
                 ' coordinate.
                 WriteCode = ParseLine(LineBuffer(0), 4)
                 RLn = RLn + 1
 
-
-                CurrentString = LineBuffer(0)
 
                 ' Gcode keeps its value between records, so only a return of 1 means it belongs to
                 ' this record. An empty Gcode, such as from a repeated point or a record that
@@ -234,13 +231,12 @@ Public Class CL2GcodeII
                 ' lines or fewer, and stops when the next record is empty. Nothing compares
                 ' equal to "", so the Nothing read past the end of the file also ends it. Records
                 ' after a blank line among the last eight are not parsed.
-                For X = 0 To 7
-                    LineBuffer(X) = LineBuffer(X + 1)
-                Next X
+                For c = 0 To 7
+                    LineBuffer(c) = LineBuffer(c + 1)
+                Next c
                 LineBuffer(8) = ""
                 BMaxP = BMaxP - 1
                 WriteCode = ParseLine(LineBuffer(0), 4)
-                CurrentString = LineBuffer(0)
                 If WriteCode = 1 Then
                     If Gcode <> "" Then
                         fileWriter.WriteLine(Gcode)
@@ -302,7 +298,7 @@ Public Class CL2GcodeII
 
         Try
 
-            For X As Integer = 1 To Badv
+            For n As Integer = 1 To Badv
 
                 stringReader = fileReader.ReadLine
 
@@ -329,7 +325,7 @@ Public Class CL2GcodeII
                 End Select
 
 
-            Next X
+            Next n
 
         Catch ex As Exception
             MsgBox("I ran into an error while advancing the buffer " & vbCrLf & ex.Message)
@@ -1054,10 +1050,10 @@ Public Class CL2GcodeII
         ' Examples: 1.23456 with 4 gives "1.2346", and 2 gives "2.". -1.25 with 1 gives "-1.2",
         ' because Int rounds toward negative infinity. The decimal point is a period in every
         ' culture.
-        Dim X As String
-        X = (Int(nn * 10 ^ nDigits + 0.5) / 10 ^ nDigits).ToString(Globalization.CultureInfo.InvariantCulture)
-        If InStr(X, ".") = 0 Then X = X & "."
-        Return X
+        Dim result As String
+        result = (Int(nn * 10 ^ nDigits + 0.5) / 10 ^ nDigits).ToString(Globalization.CultureInfo.InvariantCulture)
+        If InStr(result, ".") = 0 Then result = result & "."
+        Return result
 
     End Function
 
@@ -1387,8 +1383,8 @@ Public Class CL2GcodeII
         GM(15) = 64
 
 
-        For X As Integer = 0 To 15
-            oldGM(X) = -1
+        For c As Integer = 0 To 15
+            oldGM(c) = -1
         Next
         GetCommandLine()
     End Sub
