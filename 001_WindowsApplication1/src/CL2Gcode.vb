@@ -40,7 +40,6 @@ Public Class CL2Gcode
     Public stringWriter As String
 
     Public Sub bPost_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bPost.Click
-        Dim parsedLine As String
         Dim l As String
         Dim fws As System.IO.StreamWriter
 
@@ -86,7 +85,6 @@ Public Class CL2Gcode
                 ' ParseLine returns 1 when Gcode holds a line to write, and 0 for modal-only or
                 ' unknown commands.
                 WriteCode = ParseLine(LineBuffer(0), 4)
-                parsedLine = LineBuffer(0)
                 If WriteCode = 1 Then
                     fws.WriteLine(Gcode)
                     WLn = WLn + 1
@@ -102,7 +100,6 @@ Public Class CL2Gcode
                 LineBuffer(8) = ""
                 BMaxP = BMaxP - 1
                 WriteCode = ParseLine(LineBuffer(0), 4)
-                parsedLine = LineBuffer(0)
 
                 If WriteCode = 1 Then
                     fws.WriteLine(Gcode)
